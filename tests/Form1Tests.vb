@@ -1,0 +1,73 @@
+<Collection("Spread")>
+Public Class Form1Tests
+    Private ReadOnly Daemon As MainDaemon
+
+    Public Sub New(ByVal daemon As MainDaemon)
+        Me.Daemon = daemon
+    End Sub
+
+    <Fact>
+    Public Sub StartJoinsGroupsAndFillsAddresseeAndMessage()
+        Dim form = OpenForm()
+        Try
+            Assert.Equal(Environment.MachineName, form.SpreadGroup.Text)
+            Assert.Contains("<cmd>DisplayMessage</cmd>", form.Message.Text)
+            Assert.True(Pump(Function() Daemon.Printed.Contains("localhost API_" & Environment.MachineName)))
+            Assert.Contains("localhost gui", Daemon.Printed)
+        Finally
+            form.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ClearEmptiesReceived()
+        Dim form = OpenForm()
+        Try
+            form.Received.Text = "old entry"
+            form.Button1.PerformClick()
+            Assert.Equal("", form.Received.Text)
+        Finally
+            form.Close()
+        End Try
+    End Sub
+
+    ' Sends the text from the window to the group, as a click on Send does.
+    Private Sub Send(ByVal form As Form1, ByVal group As String, ByVal text As String)
+        form.SpreadGroup.Text = group
+        form.Message.Text = text
+        form.CmdSendToSpread.PerformClick()
+    End Sub
+
+    <Fact>
+    Public Sub SentMessagesShowNewestOnTopAndEmptyAddresseeSendsNothing()
+        Dim form = OpenForm()
+        Try
+            Send(form, "gui", "first")
+            Send(form, "gui", "second")
+            Dim expected = "second" & vbCrLf & vbCrLf & "first" & vbCrLf & vbCrLf
+            Assert.True(Pump(Function() form.Received.Text = expected), form.Received.Text)
+            Dim multicasts = Daemon.Printed.Split(New String() {"multicast"}, StringSplitOptions.None).Length
+            Send(form, "", "third")
+            Pump(Function() False, 500)
+            Assert.Equal(expected, form.Received.Text)
+            Assert.Equal(multicasts, Daemon.Printed.Split(New String() {"multicast"}, StringSplitOptions.None).Length)
+        Finally
+            form.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FragmentsShowAsOneMessageOnceTheLastArrives()
+        Dim form = OpenForm()
+        Try
+            Send(form, "gui", "@@ab@@2/1$$hi")
+            Pump(Function() False, 500)
+            Assert.Equal("", form.Received.Text)
+            Send(form, "gui", "@@ab@@2/2$$yo")
+            Assert.True(Pump(Function() form.Received.Text <> ""))
+            Assert.Equal("hiyo" & vbCrLf & vbCrLf, form.Received.Text)
+        Finally
+            form.Close()
+        End Try
+    End Sub
+End Class
