@@ -12,11 +12,11 @@ Public Class Form1
 
 
     Private Sub ObjSpread_ExceptionHappen(ByVal FunctionName As String, ByVal ex As System.Exception) Handles ObjSpread.ExceptionHappen
-        WriteOnLog(" ObjSpread_ExceptionHappen " & FunctionName & " " & ex.Message)
+        ColMessage.Add(" ObjSpread_ExceptionHappen " & FunctionName & " " & ex.Message)
     End Sub
 
     Private Sub ObjSpread_SpreadPollingError(ByVal r As Integer) Handles ObjSpread.SpreadPollingError
-        WriteOnLog(" ObjSpread_SpreadPollingError " & r)
+        ColMessage.Add(" ObjSpread_SpreadPollingError " & r)
     End Sub
 
     ''' <summary>
@@ -46,6 +46,10 @@ Public Class Form1
         Timer1.Enabled = True
         ' Add any initialization after the InitializeComponent() call.
 
+    End Sub
+
+    Private Sub Form1_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+        ObjSpread.DesInit()
     End Sub
 
     Private Sub CmdSendToSpread_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CmdSendToSpread.Click

@@ -456,7 +456,7 @@ WAIT:
                 Length = 2
             End If
 
-            While Len(s) < Length
+            While Len(CStr(s)) < Length
                 s = "0" & s.ToString
             End While
 

@@ -70,4 +70,28 @@ Public Class Form1Tests
             form.Close()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub PollingErrorsWithoutDaemonFillTheLogIntact()
+        Daemon.Stop()
+        Control.CheckForIllegalCrossThreadCalls = True
+        Dim form = OpenForm()
+        Try
+            Assert.True(Pump(Function() form.Received.Lines.Length > 12))
+            Dim entries = form.Received.Text.Split(New String() {vbCrLf & vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+            Assert.All(entries, Sub(entry) Assert.Equal(" ObjSpread_SpreadPollingError -11", entry))
+        Finally
+            form.Close()
+            Daemon.Start()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ClosingTheWindowLeavesAndDisconnects()
+        Dim form = OpenForm()
+        Dim before = Daemon.Printed.Length
+        form.Close()
+        Assert.True(Pump(Function() Daemon.Printed.Substring(before).Contains("disconnect")))
+        Assert.Contains("leave ", Daemon.Printed.Substring(before))
+    End Sub
 End Class

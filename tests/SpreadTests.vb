@@ -41,4 +41,12 @@ Public Class SpreadTests
             End Try
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ZeroPadsToTheLength()
+        Dim spread As New Spread
+        Assert.Equal("07", spread.Zero(7))
+        Assert.Equal("0005", spread.Zero(5, 4))
+        Assert.Equal("123", spread.Zero(123))
+    End Sub
 End Class
