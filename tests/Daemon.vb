@@ -76,4 +76,14 @@ Public Module Wait
         Pump(Function() False, 200)
         Return form
     End Function
+
+    ' Runs body on a shown Form1 and closes the window after.
+    Public Sub InForm(ByVal body As Action(Of Form1))
+        Dim form = OpenForm()
+        Try
+            body(form)
+        Finally
+            form.Close()
+        End Try
+    End Sub
 End Module

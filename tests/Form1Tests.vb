@@ -8,27 +8,21 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub StartJoinsGroupsAndFillsAddresseeAndMessage()
-        Dim form = OpenForm()
-        Try
-            Assert.Equal(Environment.MachineName, form.SpreadGroup.Text)
-            Assert.Contains("<cmd>DisplayMessage</cmd>", form.Message.Text)
-            Assert.True(Pump(Function() Daemon.Printed.Contains("localhost API_" & Environment.MachineName)))
-            Assert.Contains("localhost gui", Daemon.Printed)
-        Finally
-            form.Close()
-        End Try
+        InForm(Sub(form)
+                   Assert.Equal(Environment.MachineName, form.SpreadGroup.Text)
+                   Assert.Contains("<cmd>DisplayMessage</cmd>", form.Message.Text)
+                   Assert.True(Pump(Function() Daemon.Printed.Contains("localhost API_" & Environment.MachineName)))
+                   Assert.Contains("localhost gui", Daemon.Printed)
+               End Sub)
     End Sub
 
     <Fact>
     Public Sub ClearEmptiesReceived()
-        Dim form = OpenForm()
-        Try
-            form.Received.Text = "old entry"
-            form.Button1.PerformClick()
-            Assert.Equal("", form.Received.Text)
-        Finally
-            form.Close()
-        End Try
+        InForm(Sub(form)
+                   form.Received.Text = "old entry"
+                   form.Button1.PerformClick()
+                   Assert.Equal("", form.Received.Text)
+               End Sub)
     End Sub
 
     ' Sends the text from the window to the group, as a click on Send does.
@@ -40,48 +34,43 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub SentMessagesShowNewestOnTopAndEmptyAddresseeSendsNothing()
-        Dim form = OpenForm()
-        Try
-            Send(form, "gui", "first")
-            Send(form, "gui", "second")
-            Dim expected = "second" & vbCrLf & vbCrLf & "first" & vbCrLf & vbCrLf
-            Assert.True(Pump(Function() form.Received.Text = expected), form.Received.Text)
-            Dim multicasts = Daemon.Printed.Split(New String() {"multicast"}, StringSplitOptions.None).Length
-            Send(form, "", "third")
-            Pump(Function() False, 500)
-            Assert.Equal(expected, form.Received.Text)
-            Assert.Equal(multicasts, Daemon.Printed.Split(New String() {"multicast"}, StringSplitOptions.None).Length)
-        Finally
-            form.Close()
-        End Try
+        InForm(Sub(form)
+                   Send(form, "gui", "first")
+                   Send(form, "gui", "second")
+                   Dim expected = "second" & vbCrLf & vbCrLf & "first" & vbCrLf & vbCrLf
+                   Assert.True(Pump(Function() form.Received.Text = expected), form.Received.Text)
+                   Dim multicasts = Function() Daemon.Printed.Split(New String() {"multicast"}, StringSplitOptions.None).Length
+                   Dim before = multicasts()
+                   Send(form, "", "third")
+                   Pump(Function() False, 500)
+                   Assert.Equal(expected, form.Received.Text)
+                   Assert.Equal(before, multicasts())
+               End Sub)
     End Sub
 
     <Fact>
     Public Sub FragmentsShowAsOneMessageOnceTheLastArrives()
-        Dim form = OpenForm()
-        Try
-            Send(form, "gui", "@@ab@@2/1$$hi")
-            Pump(Function() False, 500)
-            Assert.Equal("", form.Received.Text)
-            Send(form, "gui", "@@ab@@2/2$$yo")
-            Assert.True(Pump(Function() form.Received.Text <> ""))
-            Assert.Equal("hiyo" & vbCrLf & vbCrLf, form.Received.Text)
-        Finally
-            form.Close()
-        End Try
+        InForm(Sub(form)
+                   Send(form, "gui", "@@ab@@2/1$$hi")
+                   Pump(Function() False, 500)
+                   Assert.Equal("", form.Received.Text)
+                   Send(form, "gui", "@@ab@@2/2$$yo")
+                   Assert.True(Pump(Function() form.Received.Text <> ""))
+                   Assert.Equal("hiyo" & vbCrLf & vbCrLf, form.Received.Text)
+               End Sub)
     End Sub
 
     <Fact>
     Public Sub PollingErrorsWithoutDaemonFillTheLogIntact()
         Daemon.Stop()
         Control.CheckForIllegalCrossThreadCalls = True
-        Dim form = OpenForm()
         Try
-            Assert.True(Pump(Function() form.Received.Lines.Length > 12))
-            Dim entries = form.Received.Text.Split(New String() {vbCrLf & vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
-            Assert.All(entries, Sub(entry) Assert.Equal(" ObjSpread_SpreadPollingError -11", entry))
+            InForm(Sub(form)
+                       Assert.True(Pump(Function() form.Received.Lines.Length > 12))
+                       Dim entries = form.Received.Text.Split(New String() {vbCrLf & vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+                       Assert.All(entries, Sub(entry) Assert.Equal(" ObjSpread_SpreadPollingError -11", entry))
+                   End Sub)
         Finally
-            form.Close()
             Daemon.Start()
         End Try
     End Sub

@@ -3,24 +3,17 @@ Public Class SpreadTests
     Private ReadOnly Arrived As New Concurrent.ConcurrentQueue(Of String)
     Private ReadOnly PollingErrors As New Concurrent.ConcurrentQueue(Of Integer)
 
-    ' A Spread on the daemon at port@localhost, as Form1 joins it, that records what it raises.
-    Private Function Connect(ByVal port As Integer) As Spread
-        Dim spread As New Spread
-        AddHandler spread.MessageArrive, Sub(m) Arrived.Enqueue(m)
-        AddHandler spread.SpreadPollingError, Sub(r) PollingErrors.Enqueue(r)
-        spread.SpreadConfiguration = port & "@localhost"
-        spread.StartConnect()
-        Return spread
-    End Function
-
-    <Fact>
-    Public Sub ConnectsToTheConfiguredDaemon()
-        Using other As New Daemon(4813)
-            Dim spread = Connect(4813)
+    ' Runs body with a daemon of its own on port and a Spread connected to it at port@localhost,
+    ' as Form1 joins it, recording what it raises; then disconnects.
+    Private Sub OnOwnDaemon(ByVal port As Integer, ByVal body As Action(Of Daemon, Spread))
+        Using other As New Daemon(port)
+            Dim spread As New Spread
+            AddHandler spread.MessageArrive, Sub(m) Arrived.Enqueue(m)
+            AddHandler spread.SpreadPollingError, Sub(r) PollingErrors.Enqueue(r)
+            spread.SpreadConfiguration = port & "@localhost"
+            spread.StartConnect()
             Try
-                Assert.True(spread.SpreadSend("gui", "via 4813"))
-                Assert.True(Pump(Function() Arrived.Contains("via 4813")))
-                Assert.Contains("-> gui, 8 bytes", other.Printed)
+                body(other, spread)
             Finally
                 spread.DesInit()
             End Try
@@ -28,18 +21,22 @@ Public Class SpreadTests
     End Sub
 
     <Fact>
+    Public Sub ConnectsToTheConfiguredDaemon()
+        OnOwnDaemon(4813, Sub(other, spread)
+                              Assert.True(spread.SpreadSend("gui", "via 4813"))
+                              Assert.True(Pump(Function() Arrived.Contains("via 4813")))
+                              Assert.Contains("-> gui, 8 bytes", other.Printed)
+                          End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ReconnectsWhenTheDaemonComesBack()
-        Using other As New Daemon(4823)
-            Dim spread = Connect(4823)
-            Try
-                other.Stop()
-                Assert.True(Pump(Function() PollingErrors.Contains(-8) OrElse PollingErrors.Contains(-11)))
-                other.Start()
-                Assert.True(Pump(Function() spread.SpreadSend("gui", "back") AndAlso Pump(Function() Arrived.Contains("back"), 500)))
-            Finally
-                spread.DesInit()
-            End Try
-        End Using
+        OnOwnDaemon(4823, Sub(other, spread)
+                              other.Stop()
+                              Assert.True(Pump(Function() PollingErrors.Contains(-8) OrElse PollingErrors.Contains(-11)))
+                              other.Start()
+                              Assert.True(Pump(Function() spread.SpreadSend("gui", "back") AndAlso Pump(Function() Arrived.Contains("back"), 500)))
+                          End Sub)
     End Sub
 
     <Fact>
