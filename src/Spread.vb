@@ -135,6 +135,9 @@ Friend Class Spread
     End Sub
 
     Private Sub TimerProc()
+        ' A tick that starts while the previous one still runs is skipped, so r and RecvBuf have
+        ' one user at a time.
+        If Not Monitor.TryEnter(RecvBuf) Then Exit Sub
         Try
             ' Receive all incoming packets (if any) from SPREAD daemon
             r = SP_poll(mbox)
@@ -170,6 +173,7 @@ WAIT:
         Catch ex As Exception
             RaiseEvent ExceptionHappen("Spread:TimerProc", ex)
         Finally
+            Monitor.Exit(RecvBuf)
         End Try
     End Sub
     Private Function p_receive() As String
@@ -189,10 +193,10 @@ WAIT:
             ' terminator.
             ReDim RecvMsg(MAX_MESSAGE_LENGTH)
             ReDim Sender((MAX_GROUP_NAME))
-            ReDim Groups((MAX_GROUP_NAME))
+            ReDim Groups(2 * MAX_GROUP_NAME)
             recv_str = ""
-            ' Sender and Groups hold MAX_GROUP_NAME + 1 bytes each and are passed by their first
-            ' element so the DLL fills the array.
+            ' Sender holds MAX_GROUP_NAME + 1 bytes and Groups 2 * MAX_GROUP_NAME + 1, room for the
+            ' 2 groups below. Both are passed by their first element so the DLL fills the array.
             r = SP_receive(mbox, MyServiceType, Sender(0), 2, num_groups, Groups(0), mess_type, endian_type, MAX_MESSAGE_LENGTH, RecvMsg(0)) ' 2 is the max number of groups this process can receive messages from.
             ' REG_MEMB_MESS cause mess_len to length 140000! BUFFER_TOO_SHORT
             ' num_groups = MAX_GROUPS, 32! otherwise GROUPS_TOO_SHORT
@@ -250,8 +254,9 @@ WAIT:
         Try
             If SpreadInit = False Then Exit Sub
             ' Cleared before disconnecting so myHttpSend stops sending, and so a second DesInit
-            ' call exits at once.
+            ' call exits at once. duringDesinit keeps a tick from reconnecting after the disconnect.
             SpreadInit = False
+            duringDesinit = True
             Try
                 r = SP_leave(mbox, MY_JOIN_GROUP)
                 r = SP_disconnect(mbox)
@@ -271,8 +276,8 @@ WAIT:
 
     Public Function SpreadSend(ByVal Group As String, ByVal Buffer As String) As Boolean
         Try
-            ' myHttpSend returns Nothing when not initialised, when the group is empty, or when
-            ' SP_multicast fails.
+            ' myHttpSend returns Nothing when not initialised, when the group is empty, when
+            ' SP_multicast fails, or when sending throws.
             SpreadSend = (myHttpSend(Group, Buffer) IsNot Nothing)
         Catch ex As Exception
             RaiseEvent ExceptionHappen("Spread:SpreadSend", ex)
@@ -303,7 +308,7 @@ WAIT:
             Return send_str
         Catch ex As Exception
             RaiseEvent ExceptionHappen("Spread:myHttpSend", ex)
-            Return ""
+            Return Nothing
         End Try
     End Function
     Private Function ValidateSpreadReturnValue(ByVal r As Integer, ByVal SpreadFunction As String) As Boolean

@@ -29,6 +29,19 @@ Public Class SpreadTests
                           End Sub)
     End Sub
 
+    ' Long messages make a tick take longer than the timer's 100 ms.
+    <Fact>
+    Public Sub MessagesFromSlowTicksArriveWholeAndInOrder()
+        OnOwnDaemon(4813, Sub(other, spread)
+                              Dim sent = {New String("a"c, 30000), New String("b"c, 20000), New String("c"c, 10000)}
+                              For Each message In sent
+                                  Assert.True(spread.SpreadSend("gui", message))
+                              Next
+                              Assert.True(Pump(Function() Arrived.Count >= sent.Length, 20000), String.Join(",", Arrived.Select(Function(m) m.Length)))
+                              Assert.Equal(sent, Arrived)
+                          End Sub)
+    End Sub
+
     <Fact>
     Public Sub ReconnectsWhenTheDaemonComesBack()
         OnOwnDaemon(4823, Sub(other, spread)
