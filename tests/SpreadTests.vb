@@ -20,21 +20,15 @@ Public Class SpreadTests
         End Using
     End Sub
 
+    ' The long messages make a tick take longer than the timer's 100 ms.
     <Fact>
-    Public Sub ConnectsToTheConfiguredDaemon()
+    Public Sub ConnectsToTheConfiguredDaemonAndReceivesSlowTicksWholeAndInOrder()
         OnOwnDaemon(4813, Sub(other, spread)
                               Assert.True(spread.SpreadSend("gui", "via 4813"))
                               Assert.True(Pump(Function() Arrived.Contains("via 4813")))
                               Assert.Contains("-> gui, 8 bytes", other.Printed)
-                          End Sub)
-    End Sub
-
-    ' Long messages make a tick take longer than the timer's 100 ms.
-    <Fact>
-    Public Sub MessagesFromSlowTicksArriveWholeAndInOrder()
-        OnOwnDaemon(4813, Sub(other, spread)
-                              Dim sent = {New String("a"c, 30000), New String("b"c, 20000), New String("c"c, 10000)}
-                              For Each message In sent
+                              Dim sent = {"via 4813", New String("a"c, 30000), New String("b"c, 20000), New String("c"c, 10000)}
+                              For Each message In sent.Skip(1)
                                   Assert.True(spread.SpreadSend("gui", message))
                               Next
                               Assert.True(Pump(Function() Arrived.Count >= sent.Length, 20000), String.Join(",", Arrived.Select(Function(m) m.Length)))
