@@ -7,7 +7,7 @@ Public Class Form1
     Public Sub WriteOnLog(ByVal St As String)
         ' Each entry goes above the existing text, followed by a blank line, so the log reads
         ' newest first.
-        Received.Text = St + "" + vbCrLf + vbCrLf + Received.Text
+        Received.Text = St + vbCrLf + vbCrLf + Received.Text
     End Sub
 
 

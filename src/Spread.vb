@@ -178,7 +178,6 @@ WAIT:
     End Sub
     Private Function p_receive() As String
         Try
-            Dim Buffer() As Byte
             Dim recv_str As String
             Dim Sender() As Byte
             Dim RecvMsg() As Byte
@@ -192,7 +191,7 @@ WAIT:
             ' MAX_MESSAGE_LENGTH. The last byte therefore stays 0 and Byte2Str always finds a
             ' terminator.
             ReDim RecvMsg(MAX_MESSAGE_LENGTH)
-            ReDim Sender((MAX_GROUP_NAME))
+            ReDim Sender(MAX_GROUP_NAME)
             ReDim Groups(2 * MAX_GROUP_NAME)
             recv_str = ""
             ' Sender holds MAX_GROUP_NAME + 1 bytes and Groups 2 * MAX_GROUP_NAME + 1, room for the
@@ -223,13 +222,8 @@ WAIT:
         Try
             ' Receives the private group name that SP_connect writes, through the first element.
             Dim PriGroup(MAX_GROUP_NAME + 2) As Byte
-            Dim groupBuf As New sbuf
-            Dim svSubnet As String
-            Dim svSpreadDaemonAddress As String
             If duringDesinit Then Exit Sub
             OutputDebugString(Now & " " & "JoinMailboxes " & m_SpreadConfiguration & vbCrLf)
-
-            groupBuf.Initialize()
 
             ' The private name carries the current minute and second. At 12:05:07 it is
             ' "API_NET57", so a reconnect in a later second sends a different name.
@@ -313,10 +307,8 @@ WAIT:
     End Function
     Private Function ValidateSpreadReturnValue(ByVal r As Integer, ByVal SpreadFunction As String) As Boolean
         Try
-            Dim x As String
             Select Case SpreadFunction
                 Case "SP_multicast"
-                    x = "SP_multicast Error:"
                     Select Case r
                         Case 0
                             Return False
@@ -327,7 +319,6 @@ WAIT:
 
                     End Select
                 Case "SP_connect"
-                    x = "SP_connect Error:"
                     Select Case r
                         ' SP_connect succeeds only on ACCEPT_SESSION, SP_join only on 0, and
                         ' SP_multicast on a positive byte count. An unlisted function name returns
@@ -338,7 +329,6 @@ WAIT:
                             Return False
                     End Select
                 Case "SP_join"
-                    x = "SP_join Error:"
                     Select Case r
                         Case 0
                             Return True
@@ -465,7 +455,7 @@ WAIT:
                 s = "0" & s.ToString
             End While
 
-            Return IIf(s Is Nothing, Nothing, s.ToString).ToString()
+            Return s.ToString()
 
         Catch ex As Exception
             RaiseEvent ExceptionHappen("Spread:Zero", ex)
