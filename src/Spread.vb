@@ -16,6 +16,7 @@ Friend Class Spread
     Private Const MAX_AUTH_NAME As Integer = 30
     Private Const MAX_AUTH_METHODS As Integer = 3
     Private Const MyServiceType As Long = &H100000
+    Private Const SAFE_MESS As Integer = &H20
     Private Const ILLEGAL_SPREAD As Integer = -1
     Private Const COULD_NOT_CONNECT As Integer = -2
     Private Const REJECT_QUOTA As Integer = -3
@@ -295,7 +296,7 @@ WAIT:
             ' value outside 0-255 for a double-byte character, e.g. "ab" plus one such character
             ' gives 4.
             send_len = getLen(send_str)
-            sent = SP_multicast(mbox, MAX_GROUP_NAME, group, 0, send_len, send_str)
+            sent = SP_multicast(mbox, SAFE_MESS, group, 0, send_len, send_str)
             If ValidateSpreadReturnValue(sent, "SP_multicast") = False Then
                 Return Nothing
             End If
